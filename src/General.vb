@@ -241,8 +241,8 @@ Module General
             Next
             sWriter.AppendLine("[AUDIO URL SCANNER PORT]=" & Main.URLAudioTCPScannerPort)
         End With
-        ' ASCII encoding turns any non-ASCII character in a device name or URL into "?".
-        System.IO.File.WriteAllText(AppPath() & Main.ProgramName & ".cfg", sWriter.ToString, System.Text.Encoding.ASCII)
+        ' UTF-8, which ReadAllLines reads back, keeps non-ASCII characters in device names and URLs.
+        System.IO.File.WriteAllText(AppPath() & Main.ProgramName & ".cfg", sWriter.ToString, New System.Text.UTF8Encoding(False))
 
     End Sub
 
@@ -314,15 +314,16 @@ Module General
 
     Public Function HttpDownloadString(ByVal RequestString As String, Optional ByVal Encoding1 As Encoding = Nothing) As String
         Try
-            Dim webClient As New System.Net.WebClient
-            If Encoding1 Is Nothing Then
-                ' Code page 28591 (ISO-8859-1) maps each byte to one character. Any exception
-                ' returns an empty string, which looks the same as an empty response.
-                webClient.Encoding = System.Text.Encoding.GetEncoding(28591)
-            Else
-                webClient.Encoding = Encoding1
-            End If
-            Return webClient.DownloadString(RequestString)
+            Using webClient As New System.Net.WebClient
+                If Encoding1 Is Nothing Then
+                    ' Code page 28591 (ISO-8859-1) maps each byte to one character. Any exception
+                    ' returns an empty string, which looks the same as an empty response.
+                    webClient.Encoding = System.Text.Encoding.GetEncoding(28591)
+                Else
+                    webClient.Encoding = Encoding1
+                End If
+                Return webClient.DownloadString(RequestString)
+            End Using
         Catch ex As Exception
             Return String.Empty
         End Try

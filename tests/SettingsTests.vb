@@ -13,7 +13,7 @@ Public Class SettingsTests
     Public Sub ClosingWritesBackWhatLoadShowsWithTheChanges()
         IO.File.WriteAllLines(ConfigFile, {"App CONFIGURATION FILE", "", "[PROGRAM LOCATION]=30,40", "[PLAYBACK DEVICE ID]=Stand-in Output 1",
             "[AUTO START]=False", "[ALWAYS ON TOP]=True", "[AUDIO LEVEL]=40", "[AUDIO MUTE]=True", "[AUDIO URL 0]=rtsp://127.0.0.1/a",
-            "[AUDIO URL 1]=rtsp://127.0.0.1/b", "[AUDIO URL SCANNER PORT]=8554"})
+            "[AUDIO URL 1]=rtsp://127.0.0.1/café", "[AUDIO URL SCANNER PORT]=8554"})
         Using Form As New FrmMain
             Form.Show()
             Assert.Equal("App 1.0.0", Form.Text)
@@ -24,7 +24,7 @@ Public Class SettingsTests
             Assert.True(Form.CheckBox2.Checked And Form.TopMost)
             Assert.Equal(40, Form.TrackBar1.Value)
             Assert.True(Form.CheckBox3.Checked)
-            Assert.Equal({"rtsp://127.0.0.1/a", "rtsp://127.0.0.1/b"}, Form.ComboBox1.Items.Cast(Of String))
+            Assert.Equal({"rtsp://127.0.0.1/a", "rtsp://127.0.0.1/café"}, Form.ComboBox1.Items.Cast(Of String))
             Assert.Equal("rtsp://127.0.0.1/a", Form.ComboBox1.Text)
             Form.Location = New Point(50, 60)
             Form.ComboBox2.SelectedIndex = 0
@@ -37,7 +37,7 @@ Public Class SettingsTests
         End Using
         Assert.Equal({"App CONFIGURATION FILE", "", "[PROGRAM LOCATION]=50,60", "[PLAYBACK DEVICE ID]=Primary Sound Playback Device",
             "[AUTO START]=True", "[ALWAYS ON TOP]=False", "[AUDIO LEVEL]=70", "[AUDIO MUTE]=False", "[AUDIO URL 0]=rtsp://127.0.0.1/a",
-            "[AUDIO URL 1]=rtsp://127.0.0.1/b", "[AUDIO URL SCANNER PORT]=8554"}, IO.File.ReadAllLines(ConfigFile))
+            "[AUDIO URL 1]=rtsp://127.0.0.1/café", "[AUDIO URL SCANNER PORT]=8554"}, IO.File.ReadAllLines(ConfigFile))
     End Sub
 
     <Fact>
