@@ -15,9 +15,9 @@ Module General
     ''' Always ends in a backslash, so callers can append a file name directly.
     ''' </summary>
     Public Function AppPath() As String
-        Dim fname As String = Application.StartupPath
-        If fname.EndsWith("\") = False Then fname += "\"
-        Return fname
+        Dim Folder As String = Application.StartupPath
+        If Folder.EndsWith("\") = False Then Folder += "\"
+        Return Folder
     End Function
 
     ''' <summary>
@@ -289,9 +289,9 @@ Module General
     ''' A Nothing date gives zeros. Days are shown only from one day up, unpadded. 26h 3m 4s gives
     ''' "1:02:03:04", and 2h 3m 4s gives "02:03:04".
     ''' </summary>
-    Public Function FormatDuration(ByVal Now1 As DateTime) As String
-        If Now1 = Nothing Then Return "00:00:00"
-        Dim Diff As TimeSpan = Now.Subtract(Now1)
+    Public Function FormatDuration(ByVal StartTime As DateTime) As String
+        If StartTime = Nothing Then Return "00:00:00"
+        Dim Diff As TimeSpan = Now.Subtract(StartTime)
         Dim Duration As String
         If Diff.Days = 0 Then
             Duration = CStr(Diff.Hours).PadLeft(2, "0"c) & ":" & CStr(Diff.Minutes).PadLeft(2, "0"c) & ":" & CStr(Diff.Seconds).PadLeft(2, "0"c)
@@ -312,15 +312,15 @@ Module General
         Return result
     End Function
 
-    Public Function HttpDownloadString(ByVal RequestString As String, Optional ByVal Encoding1 As Encoding = Nothing) As String
+    Public Function HttpDownloadString(ByVal RequestString As String, Optional ByVal ResponseEncoding As Encoding = Nothing) As String
         Try
             Using webClient As New System.Net.WebClient
-                If Encoding1 Is Nothing Then
+                If ResponseEncoding Is Nothing Then
                     ' Code page 28591 (ISO-8859-1) maps each byte to one character. Any exception
                     ' returns an empty string, which looks the same as an empty response.
                     webClient.Encoding = System.Text.Encoding.GetEncoding(28591)
                 Else
-                    webClient.Encoding = Encoding1
+                    webClient.Encoding = ResponseEncoding
                 End If
                 Return webClient.DownloadString(RequestString)
             End Using
@@ -353,14 +353,14 @@ Module General
 
     ''' <summary>
     ''' Counts overlapping matches without regard to case. "aaa" with "aa" gives 2. A Nothing
-    ''' argument gives 0. An empty search string gives the length of instr1.
+    ''' argument gives 0. An empty search string gives the length of Source.
     ''' </summary>
-    Public Function CountChar(ByVal instr1 As String, ByVal Search As String) As Integer
+    Public Function CountChar(ByVal Source As String, ByVal Search As String) As Integer
         Dim Count As Integer
         Dim i As Integer
         Try
-            For i = 1 To instr1.Length
-                If Mid(instr1, i, Search.Length) = Search Then Count += 1
+            For i = 1 To Source.Length
+                If Mid(Source, i, Search.Length) = Search Then Count += 1
             Next
             Return Count
         Catch
