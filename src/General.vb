@@ -29,7 +29,7 @@ Module General
 
         Dim item As String
         Dim content() As String
-        Dim t, x As Integer
+        Dim t As Integer
         Dim strarray() As String
         With Main.fMain
             Main.WaveOutID = "Primary Sound Playback Device"
@@ -51,7 +51,7 @@ Module General
                             Case "PROGRAM LOCATION"
                                 If item <> String.Empty Then
                                     If InStr(item, ",", CompareMethod.Text) > 0 Then
-                                        strarray = item.Split(CChar(","))
+                                        strarray = item.Split(","c)
                                         If strarray.Length = 2 AndAlso IsNumericStr(strarray(0)) AndAlso IsNumericStr(strarray(1)) Then
                                             ' If either CInt fails, the statement is skipped and
                                             ' the window keeps its current location.
@@ -252,7 +252,6 @@ Module General
     ''' </summary>
     Public Function GetWaveOutDevCaps() As String()
         Dim DevCount As Integer
-        Dim WaveOutError As Integer
         Dim caps() As String
         ReDim caps(Wave.waveOutGetNumDevs() + 1)
         Dim pwoc As New Wave.WAVEOUTCAPS()
@@ -260,7 +259,7 @@ Module General
 
         caps(0) = "Primary Sound Playback Device"
         For DevCount = 0 To Wave.waveOutGetNumDevs() - 1
-            WaveOutError = Wave.waveOutGetDevCaps(DevCount, pwoc, count)
+            Wave.waveOutGetDevCaps(DevCount, pwoc, count)
             caps(DevCount + 1) = pwoc.szPname.Trim
         Next DevCount
         caps(caps.Length - 1) = "None"
@@ -270,14 +269,13 @@ Module General
 
     Public Function GetWaveOutDeviceID(ByVal StringName As String) As Integer
         Dim DevCount As Integer
-        Dim WaveOutError As Integer
         Dim woc As New Wave.WAVEOUTCAPS()
         Dim count As Integer = Marshal.SizeOf(woc)
 
         ' -1 is the wave mapper id in the waveOut API. It covers the primary-device label.
         If StringName = "Primary Sound Playback Device" Then Return -1
         For DevCount = 0 To Wave.waveOutGetNumDevs() - 1
-            WaveOutError = Wave.waveOutGetDevCaps(DevCount, woc, count)
+            Wave.waveOutGetDevCaps(DevCount, woc, count)
             ' The first device whose name matches is used. The comparison ignores case.
             If StringName = woc.szPname.Trim Then Return DevCount
         Next DevCount
@@ -306,10 +304,8 @@ Module General
     ''' thousands separators pass. Nothing or an empty string returns False.
     ''' </summary>
     Public Function IsNumericStr(Expression As String) As Boolean
-        Dim result As Boolean
         Dim value As Double
-        result = Double.TryParse(Convert.ToString(Expression), System.Globalization.NumberStyles.Any, System.Globalization.NumberFormatInfo.InvariantInfo, value)
-        Return result
+        Return Double.TryParse(Expression, System.Globalization.NumberStyles.Any, System.Globalization.NumberFormatInfo.InvariantInfo, value)
     End Function
 
     Public Function HttpDownloadString(ByVal RequestString As String, Optional ByVal ResponseEncoding As Encoding = Nothing) As String
